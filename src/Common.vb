@@ -240,7 +240,7 @@ Module Common
     ''' before RightChar. With neither, str is returned unchanged. Nothing gives "". If RightChar
     ''' first occurs before LeftChar, Substring throws.
     ''' </summary>
-    Public Function FGetString(ByVal str As String, ByVal LeftChar As Char, ByVal RightChar As Char) As String
+    Public Function FGetString(ByVal str As String, ByVal LeftChar As Char, Optional ByVal RightChar As Char = Nothing) As String
         Dim l, i As Integer
 
         If str Is Nothing Then
@@ -261,6 +261,38 @@ Module Common
 e:      Return str
     End Function
 
+
+    ''' <summary>
+    ''' Sets path to the program's folder, ending with a path separator.
+    ''' </summary>
+    Sub FAppPath(ByRef path As String)
+        path = Application.StartupPath
+        If Not path.EndsWith(IO.Path.DirectorySeparatorChar) Then path = path & IO.Path.DirectorySeparatorChar
+    End Sub
+
+    ''' <summary>
+    ''' Reads Key=Value under [Section] of an ini file; names match in any case. Value is set only
+    ''' when the key is found, so a missing file or key leaves it as it was.
+    ''' </summary>
+    Sub FGetIniString(ByVal Section As String, ByVal Key As String, ByVal FileName As String, ByRef Value As String)
+        Dim sLine As String
+        Dim bSection As Boolean = False
+        Dim iPos As Integer
+
+        If Not IO.File.Exists(FileName) Then Exit Sub
+        For Each sLine In IO.File.ReadAllLines(FileName, System.Text.Encoding.Default)
+            sLine = Trim(sLine)
+            iPos = sLine.IndexOf("="c)
+            If sLine.StartsWith("[") Then
+                bSection = String.Compare(FGetString(sLine, "["c, "]"c), Section, True) = 0
+            ElseIf bSection And iPos > 0 Then
+                If String.Compare(Trim(sLine.Substring(0, iPos)), Key, True) = 0 Then
+                    Value = Trim(sLine.Substring(iPos + 1))
+                    Exit Sub
+                End If
+            End If
+        Next
+    End Sub
 
     ''' <summary>
     ''' Polls once a second, for up to DelayTime seconds, for the process to exit. True means it is

@@ -5,36 +5,20 @@ Imports System.Data.SqlClient
 ''' Shared state for the form. The per-circuit fields from gCIRCDE down are overwritten for every
 ''' record, so they only ever hold the circuit in progress.
 ''' </summary>
-Module Define
+Partial Module Define
 
 
     Public gConnStr As String
     Public gDataBase As String
     Public gPath As String
-    Public gRatingDataFolder As String
-    Public gRatingRttrFile As String
-    Public gProcessName As String
-
-    Public gCIRCDE As String
-    Public gCIRNME As String
-    Public gUpdateTime As String
-    Public gAmbientUpdate As String
-    Public gDate As Date
-    Public gAMBTMP As Single
-    Public gMAXTMP As Single   '本街計算許容最大電流,A.
-    Public gLODAMP As Single   '裕度 (%)
-    Public gCONTMP As Single   '導体温度上昇値 ℃
-    '---------------------------------------------------------------------
-
-    Public gEmergencyData As String
 
     Public gIniFileName As String
 
     ''' <summary>
-    ''' Always returns True, so a missing ini key leaves its value empty instead of stopping the
-    ''' job.
+    ''' Always returns True. A missing ini file or key leaves its value as it was, so the defaults
+    ''' stay in effect.
     ''' </summary>
-    Function FGetGlobalVariable() As Boolean
+    Function FGetIniVariable() As Boolean
 
         Dim DBServer As String
         Dim LogID As String

@@ -5,7 +5,7 @@ Imports System.IO
 ''' <summary>
 ''' These defaults stay in effect until FGetGlobalVariable replaces them.
 ''' </summary>
-Module Define
+Partial Module Define
     Public gUpdateTime As String = "0"
     Public gRatingUse As Boolean = True
     Public gAmbientUpdate As String = "Y"
@@ -47,6 +47,7 @@ Module Define
         Dim Tbl As DataTable
         Dim fi As System.IO.FileInfo
 
+        Call FGetIniVariable()
         Try
             Tbl = Common.FGetTableFromStored("AS0012S", strVal, strNam)
             If Tbl.Rows.Count = 0 Then Return False
