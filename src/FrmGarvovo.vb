@@ -402,6 +402,7 @@ Public Class FrmGarvovo
 
         aFilStream = New FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.Write)
         rdFile = New StreamWriter(aFilStream, System.Text.Encoding.Default)
+        rdFile.NewLine = vbCrLf
 
         iPos = 0
         For Each aLine As String In aLineList
