@@ -7,6 +7,10 @@ Imports System.IO
 ''' </summary>
 Public Class PassTests
 
+    Private Sub AddSetting(ByVal rig As ProgramRig, ByVal GRPCDE As String, ByVal GRPNME As String)
+        rig.RunSql("INSERT INTO AS0012 (TBLCDE, FLDCDE, GRPCDE, GRPNME) VALUES (@p0, @p1, @p2, @p3)", "GLOBAL", "RATING", GRPCDE, GRPNME)
+    End Sub
+
     Private Sub AddRecord(ByVal rig As ProgramRig, ByVal CIRCDE As String, ByVal DATTME As String, ByVal AMBUPT As String, ByVal MAXTMP As Double, ByVal AMBTMP As Double, ByVal LODAMP As Double)
         rig.RunSql("INSERT INTO CS1030 (CIRCDE, DATTME, MAXTMP, AMBTMP, LODAMP) VALUES (@p0, @p1, @p2, @p3, @p4)", CIRCDE, DATTME, MAXTMP, AMBTMP, LODAMP)
         rig.RunSql("INSERT INTO CS1002 (CIRCDE, DATTME, AMBUPT) VALUES (@p0, @p1, @p2)", CIRCDE, DATTME, AMBUPT)
@@ -21,15 +25,15 @@ Public Class PassTests
         ProgramRig.WriteCrLf(rig.DataFolder & CIRCDE & "-EI.txt", "; emergency hours", "1.0", "2.0", "4.0")
     End Sub
 
-    Private Function ReadLines(ByVal FileName As String) As String
+    Private Function ReadText(ByVal FileName As String) As String
         Return File.ReadAllText(FileName).TrimEnd(ControlChars.Cr, ControlChars.Lf)
     End Function
 
     <Fact>
     Public Sub PassRatesEachRecordedCircuitSavesTheResultsAndRollsTheInputFiles()
         Using rig As New ProgramRig
-            rig.RunSql("INSERT INTO AS0012 (TBLCDE, FLDCDE, GRPCDE, GRPNME) VALUES ('GLOBAL', 'RATING', @p0, @p1)", "DATA", rig.DataFolder)
-            rig.RunSql("INSERT INTO AS0012 (TBLCDE, FLDCDE, GRPCDE, GRPNME) VALUES ('GLOBAL', 'RATING', @p0, @p1)", "RTTR", ProgramRig.EnginePath)
+            AddSetting(rig, "DATA", rig.DataFolder)
+            AddSetting(rig, "RTTR", ProgramRig.EnginePath)
             AddCircuit(rig, "A")
             AddCircuit(rig, "B")
             AddCircuit(rig, "C")
@@ -49,10 +53,10 @@ Public Class PassTests
             Assert.Equal("C", rig.RunSql("SELECT CIRCDE FROM CS1002").Rows.Cast(Of DataRow).Single()("CIRCDE"))
             Assert.Equal(String.Join(vbCrLf, "; conductor temperature input", "(A)Line A",
                 "09.00 01/05 110.0 400.0", "10.00 01/05 200.0 400.0",
-                "[AMBIENT]", "09.00 01/05 21.0", "10.00 01/05 22.0"), ReadLines(rig.DataFolder & "A-CI.txt"))
+                "[AMBIENT]", "09.00 01/05 21.0", "10.00 01/05 22.0"), ReadText(rig.DataFolder & "A-CI.txt"))
             Assert.Equal(String.Join(vbCrLf, "; conductor temperature input", "(B)Line B",
                 "09.00 01/05 110.0 400.0", "10.00 01/05 150.0 300.0",
-                "[AMBIENT]", "08.00 01/05 20.0", "09.00 01/05 21.0"), ReadLines(rig.DataFolder & "B-CI.txt"))
+                "[AMBIENT]", "08.00 01/05 20.0", "09.00 01/05 21.0"), ReadText(rig.DataFolder & "B-CI.txt"))
 
             ' A later pass rolls the file that this pass wrote.
             AddRecord(rig, "A", "2026-01-05 11:00:00", "Y", 400, 23, 100)
@@ -60,7 +64,7 @@ Public Class PassTests
 
             Assert.Equal(String.Join(vbCrLf, "; conductor temperature input", "(A)Line A",
                 "10.00 01/05 200.0 400.0", "11.00 01/05 100.0 400.0",
-                "[AMBIENT]", "10.00 01/05 22.0", "11.00 01/05 23.0"), ReadLines(rig.DataFolder & "A-CI.txt"))
+                "[AMBIENT]", "10.00 01/05 22.0", "11.00 01/05 23.0"), ReadText(rig.DataFolder & "A-CI.txt"))
             Assert.Equal(3, rig.RunSql("SELECT CIRCDE FROM CS1210").Rows.Count)
         End Using
     End Sub
@@ -68,7 +72,7 @@ Public Class PassTests
     <Fact>
     Public Sub SyleToIniNamesTheDataFolderWhenTheDatabaseDoesNot()
         Using rig As New ProgramRig
-            rig.RunSql("INSERT INTO AS0012 (TBLCDE, FLDCDE, GRPCDE, GRPNME) VALUES ('GLOBAL', 'RATING', @p0, @p1)", "RTTR", ProgramRig.EnginePath)
+            AddSetting(rig, "RTTR", ProgramRig.EnginePath)
             ProgramRig.WriteCrLf(Path.Combine(rig.ProgramFolder, "SyleTo.ini"), "[Folder]", "RatingData=" & rig.DataFolder)
             AddCircuit(rig, "A")
             AddRecord(rig, "A", "2026-01-05 10:00:00", "Y", 400, 22, 200)
