@@ -348,8 +348,9 @@ Public Class FrmGarvovo
             If FIsCommant(aLineList(i)) = False Then
                 aLineList.RemoveAt(i)
                 bRead = False
+            Else
+                i = i + 1
             End If
-            i = i + 1
         Loop
         '-----------------------------------
         bRead = True

@@ -37,15 +37,20 @@ Public Class PassTests
             AddCircuit(rig, "A")
             AddCircuit(rig, "B")
             AddCircuit(rig, "C")
+            AddCircuit(rig, "D")
+            ' D's circuit block holds a single line.
+            ProgramRig.WriteCrLf(rig.DataFolder & "D-CI.txt", "(D)Line D", "09.00 01/05 110.0 400.0",
+                "[AMBIENT]", "08.00 01/05 20.0", "09.00 01/05 21.0", "")
             AddRecord(rig, "A", "2026-01-05 10:00:00", "Y", 400, 22, 200)
             AddRecord(rig, "B", "2026-01-05 10:00:00", "N", 300, 18, 150)
+            AddRecord(rig, "D", "2026-01-05 10:00:00", "Y", 400, 22, 200)
             ' C has a pending record but no load record.
             rig.RunSql("INSERT INTO CS1002 (CIRCDE, DATTME, AMBUPT) VALUES (@p0, @p1, @p2)", "C", "2026-01-05 10:00:00", "Y")
 
             rig.RunProgram()
 
             Dim results As DataTable = rig.RunSql("SELECT CIRCDE, CURLOD, CONTMP, AMBTMP, EMGDAT FROM CS1210 ORDER BY CIRCDE")
-            Assert.Equal(2, results.Rows.Count)
+            Assert.Equal(3, results.Rows.Count)
             ' A: T = 22 + 60 * (200 / 400) ^ 2; R = 400 * (1 + 1 / h) for h = 1, 2, 4.
             Assert.Equal(New Object() {"A", 200.0, 37.0, 22.0, "EMGDAT 37.0,800.0,600.0,500.0"}, results.Rows(0).ItemArray)
             ' B leaves [AMBIENT] as it was: T = 21 + 60 * (150 / 300) ^ 2.
@@ -57,6 +62,8 @@ Public Class PassTests
             Assert.Equal(String.Join(vbCrLf, "; conductor temperature input", "(B)Line B",
                 "09.00 01/05 110.0 400.0", "10.00 01/05 150.0 300.0",
                 "[AMBIENT]", "08.00 01/05 20.0", "09.00 01/05 21.0"), ReadText(rig.DataFolder & "B-CI.txt"))
+            Assert.Equal(String.Join(vbCrLf, "(D)Line D", "10.00 01/05 200.0 400.0",
+                "[AMBIENT]", "09.00 01/05 21.0", "10.00 01/05 22.0"), ReadText(rig.DataFolder & "D-CI.txt"))
 
             ' A later pass rolls the file that this pass wrote.
             AddRecord(rig, "A", "2026-01-05 11:00:00", "Y", 400, 23, 100)
@@ -65,7 +72,7 @@ Public Class PassTests
             Assert.Equal(String.Join(vbCrLf, "; conductor temperature input", "(A)Line A",
                 "10.00 01/05 200.0 400.0", "11.00 01/05 100.0 400.0",
                 "[AMBIENT]", "10.00 01/05 22.0", "11.00 01/05 23.0"), ReadText(rig.DataFolder & "A-CI.txt"))
-            Assert.Equal(3, rig.RunSql("SELECT CIRCDE FROM CS1210").Rows.Count)
+            Assert.Equal(4, rig.RunSql("SELECT CIRCDE FROM CS1210").Rows.Count)
         End Using
     End Sub
 
