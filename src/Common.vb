@@ -40,6 +40,7 @@ Module Common
                 RRegKey.SetValue("ServerName", "AtDtsData")
                 RRegKey.SetValue("ServerID", "sa")
                 RRegKey.SetValue("ServerPass", "<db-password>")
+                RRegKey.Close()
             End If
             ServerName = CStr(RegKey.GetValue("Current"))
             ' If "Current" names a subkey that does not exist, this is Nothing, and the next
@@ -55,6 +56,9 @@ Module Common
             ' Keeps the original message and passes the original exception on as the inner
             ' exception.
             Throw New Exception(ex.Message, ex)
+        Finally
+            If RRegKey IsNot Nothing Then RRegKey.Close()
+            If RegKey IsNot Nothing Then RegKey.Close()
         End Try
 
     End Sub
@@ -126,11 +130,13 @@ Module Common
         cmm.CommandType = CommandType.StoredProcedure
         cmm.CommandTimeout = TimeOut
         adp.SelectCommand = cmm
-        adp.Fill(dt)
-
-        adp.Dispose()
-        cmm.Connection.Close()
-        cmm.Dispose()
+        Try
+            adp.Fill(dt)
+        Finally
+            adp.Dispose()
+            cmm.Connection.Close()
+            cmm.Dispose()
+        End Try
         Return dt
     End Function
 
@@ -170,10 +176,11 @@ Module Common
             adp.Fill(dt)
 
             adp.Dispose()
-            cmm.Connection.Close()
             cmm.Dispose()
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
+        Finally
+            If cmm.Connection IsNot Nothing Then cmm.Connection.Close()
         End Try
 
         Return dt
@@ -218,10 +225,11 @@ Module Common
                 .CommandType = CommandType.StoredProcedure
                 .ExecuteNonQuery()
             End With
-            cmm.Connection.Close()
             cmm.Dispose()
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
+        Finally
+            If cmm.Connection IsNot Nothing Then cmm.Connection.Close()
         End Try
 
         ' Index 0 is the return value parameter because it was added first. Adding parameters

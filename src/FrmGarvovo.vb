@@ -227,19 +227,22 @@ Public Class FrmGarvovo
         aFilStream = New FileStream(CondTemp_Result, FileMode.Open, FileAccess.Read, FileShare.Read)
         rdFile = New StreamReader(aFilStream, System.Text.Encoding.Default)
 
-        Do Until rdFile.EndOfStream = True
-            sLine = rdFile.ReadLine
+        Try
+            Do Until rdFile.EndOfStream = True
+                sLine = rdFile.ReadLine
 
-            If FIsCommant(sLine) = True Then
-                Continue Do
-            End If
-            '--------------------------------------------------------------------
-            Key = Common.FGetString(sLine, "("c, ")"c)
-            sValue = Common.FGetString(sLine, ","c)
-            gCONTMP = Convert.ToSingle(sValue)
-        Loop
-        rdFile.Close()
-        aFilStream.Close()
+                If FIsCommant(sLine) = True Then
+                    Continue Do
+                End If
+                '--------------------------------------------------------------------
+                Key = Common.FGetString(sLine, "("c, ")"c)
+                sValue = Common.FGetString(sLine, ","c)
+                gCONTMP = Convert.ToSingle(sValue)
+            Loop
+        Finally
+            rdFile.Close()
+            aFilStream.Close()
+        End Try
 
     End Function
     Private Function FExcuteEmergency() As Boolean
