@@ -345,8 +345,7 @@ Public Class FrmGarvovo
 
         i = i + 1
         iArrPos = 0
-        ' Both loops stop before the last list line, which is never removed or used as the end
-        ' marker.
+        ' The removal stops before the last list line, which is never removed.
         Do While bRead = True And i < aLineList.Count - 1
             If FIsCommant(aLineList(i)) = False Then
                 aLineList.RemoveAt(i)
@@ -357,7 +356,7 @@ Public Class FrmGarvovo
         Loop
         '-----------------------------------
         bRead = True
-        Do While bRead = True And i < aLineList.Count - 1
+        Do While bRead = True And i < aLineList.Count
             If FIsEndofSesion(aLineList(i)) = True Then
                 aLineList.Insert(i, strNewTemp)
                 bRead = False

@@ -38,9 +38,9 @@ Public Class PassTests
             AddCircuit(rig, "B")
             AddCircuit(rig, "C")
             AddCircuit(rig, "D")
-            ' D's circuit block holds a single line.
+            ' D's circuit block holds a single line, and its file ends with the [AMBIENT] block.
             ProgramRig.WriteCrLf(rig.DataFolder & "D-CI.txt", "(D)Line D", "09.00 01/05 110.0 400.0",
-                "[AMBIENT]", "08.00 01/05 20.0", "09.00 01/05 21.0", "")
+                "[AMBIENT]", "08.00 01/05 20.0", "09.00 01/05 21.0")
             AddRecord(rig, "A", "2026-01-05 10:00:00", "Y", 400, 22, 200)
             AddRecord(rig, "B", "2026-01-05 10:00:00", "N", 300, 18, 150)
             AddRecord(rig, "D", "2026-01-05 10:00:00", "Y", 400, 22, 200)
