@@ -408,8 +408,6 @@ e:      Return str
     ''' Kills only the first matching process. True means a match was found.
     ''' </summary>
     Function FKillProcess(ByVal PrcName As String) As Boolean
-        Dim Exists As Boolean = False
-
         Dim MyProess As Process = FGetProcess(PrcName)
         If MyProess IsNot Nothing Then
             MyProess.Kill()

@@ -27,8 +27,6 @@ Public Class FrmGarvovo
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        Dim aException As Exception
-
         Me.Visible = False
         Threading.Thread.Sleep(50)
 
@@ -42,8 +40,7 @@ Public Class FrmGarvovo
                 Me.Close()
             End If
         Catch ex As Exception
-            aException = ex
-            MsgBox(aException.Message & vbCrLf & aException.StackTrace)
+            MsgBox(ex.Message & vbCrLf & ex.StackTrace)
         Finally
             ' Closes after one pass or after an error, so each start of the program works through
             ' the backlog once.
@@ -100,10 +97,8 @@ Public Class FrmGarvovo
     Private Function FGetCircuitData(ByVal DATTME As String, ByVal CIRCDE As String) As Boolean
         ' 讀取CD1002S.CIRNME 迴路名稱,語音顯示用
         Dim aColumn() As Object, aValue() As Object
-        Dim rtnError As Boolean = False
 
         Dim aTable As DataTable
-        Dim aException As Exception
 
         aColumn = New Object() {"DATTME", "CIRCDE"}
         ReDim aValue(aColumn.Length - 1)
@@ -124,7 +119,6 @@ Public Class FrmGarvovo
 
             Return True
         Catch ex As Exception
-            aException = ex
             Return False
         End Try
 
@@ -440,7 +434,6 @@ Public Class FrmGarvovo
         Dim sRow() As String
         Dim aFilStream As FileStream
         Dim rdFile As StreamReader
-        Dim aException As Exception
 
         Dim aLineList As List(Of String)
         Try
@@ -460,7 +453,6 @@ Public Class FrmGarvovo
             aFilStream.Close()
             Return aLineList
         Catch ex As Exception
-            aException = ex
             Return Nothing
         End Try
 
