@@ -25,7 +25,7 @@ Public Class FrmGarvovo
         GC.Collect()
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub FrmGarvovo_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
         Me.Visible = False
         Threading.Thread.Sleep(50)
@@ -272,13 +272,13 @@ Public Class FrmGarvovo
         Dim aLine As String
         Dim iPos As Integer
 
-        aLineList = Me.FGetListFormFile(Emergency_P)
+        aLineList = Me.FGetListFromFile(Emergency_P)
         If aLineList IsNot Nothing AndAlso aLineList.Count > 0 Then
             gEmergencyData = aLineList(0)
         Else
             gEmergencyData = "-1"
         End If
-        aLineList = Me.FGetListFormFile(Emergency_Result)
+        aLineList = Me.FGetListFromFile(Emergency_Result)
         For Each aLine In aLineList
             If aLine = "" Then
                 Continue For
@@ -394,16 +394,16 @@ Public Class FrmGarvovo
     Private Function FWriteFile(ByVal FileName As String, ByRef aLineList As List(Of String)) As Boolean
 
         Dim aFilStream As FileStream
-        Dim rdFile As StreamWriter
+        Dim wrFile As StreamWriter
         Dim iPos As Integer
 
         aFilStream = New FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.Write)
-        rdFile = New StreamWriter(aFilStream, System.Text.Encoding.Default)
-        rdFile.NewLine = vbCrLf
+        wrFile = New StreamWriter(aFilStream, System.Text.Encoding.Default)
+        wrFile.NewLine = vbCrLf
 
         iPos = 0
         For Each aLine As String In aLineList
-            rdFile.WriteLine(aLine)
+            wrFile.WriteLine(aLine)
             If aLine = "" Then
                 iPos += 1
             End If
@@ -413,7 +413,7 @@ Public Class FrmGarvovo
 
         Next
 
-        rdFile.Close()
+        wrFile.Close()
         aFilStream.Close()
 
     End Function
@@ -430,7 +430,7 @@ Public Class FrmGarvovo
     ''' Returns Nothing on any error, such as a missing file. Splitting on CRLF only means a
     ''' trailing CRLF yields an empty last entry, and LF-only text stays one line.
     ''' </summary>
-    Function FGetListFormFile(ByVal FullName As String) As List(Of String)
+    Function FGetListFromFile(ByVal FullName As String) As List(Of String)
         Dim sRow() As String
         Dim aFilStream As FileStream
         Dim rdFile As StreamReader
