@@ -2,8 +2,7 @@ Option Strict Off
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' Shared state for the form. The per-circuit fields from gCIRCDE down are overwritten for every
-''' record, so they only ever hold the circuit in progress.
+''' Shared state for the form: the settings read from SyleTo.ini.
 ''' </summary>
 Partial Module Define
 

@@ -16,12 +16,14 @@ Partial Module Define
     Public gProcessName As String 'runproces
     Public gEmergencyData As String
 
+    ' The per-circuit fields from gCIRCDE down are overwritten for every record, so they only ever
+    ' hold the circuit in progress.
     Public gCIRCDE As String
     Public gCIRNME As String
-    Public gMAXTMP As Single
+    Public gMAXTMP As Single   '本街計算許容最大電流,A.
     Public gAMBTMP As Single
-    Public gCONTMP As Single
-    Public gLODAMP As Single
+    Public gCONTMP As Single   '導体温度上昇値 ℃
+    Public gLODAMP As Single   '裕度 (%)
 
     Public gUserInfo As New clsInfo
     Public Class clsInfo
